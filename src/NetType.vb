@@ -59,7 +59,6 @@ Public Class NetType
         ByVal InvokeKind As Short, ByRef Args() As INetBox, ByVal Names() As String, _
         ByRef Ex As INetBox) As INetBox Implements INetType.InvokeMember
 
-        Dim exception As System.Exception = Nothing
         Dim R As Object = Nothing ' result
         Try
             Dim Target As Object = _Util.Unbox(Box)
@@ -84,13 +83,10 @@ Public Class NetType
             For j As Integer = 0 To count - 1
                 If (CopyBack(j)) Then Args(order(j)).SetValue(Values(j))
             Next
-        Catch exception
+        Catch exception As System.Exception
             Ex = New NetBox(exception, True)
+            Throw
         End Try
-        'throw
-        If (exception Is Nothing = False) Then
-            Throw exception
-        End If
 
         Return New NetBox(R)
 

@@ -493,16 +493,12 @@ Public Class NetUtil
     Public Sub RedimArray(ByRef Box As INetBox, ByVal vt As Integer, ByVal Lengths() As Integer, _
                           ByRef Ex As INetBox) Implements INetUtil.RedimArray
 
-        Dim exception As System.Exception = Nothing
         Try
             Box = New NetBox(System.Array.CreateInstance(_Util.VTToType(vt And WW_VALUEDESC), Lengths))
-        Catch exception
+        Catch exception As System.Exception
             Ex = New NetBox(exception, True)
+            Throw
         End Try
-        'throw
-        If (exception Is Nothing = False) Then
-            Throw exception
-        End If
 
     End Sub
 
