@@ -138,23 +138,31 @@ Public Class NetType
 
     ''' <summary>
     ''' Whether the arguments bind to the parameters: positional ones first, then the named ones,
-    ''' each once, and every parameter left out optional.
+    ''' each once, and every parameter left out optional. A ParamArray takes the positional
+    ''' arguments left over, each of its element type, or one array.
     ''' </summary>
     Private Shared Function Fits(ByVal ps() As ParameterInfo, ByVal vts() As Integer, ByVal Names() As String) As Boolean
 
+        Dim last As Integer = ps.Length - 1
+        Dim Params As Boolean = (last >= 0 AndAlso ps(last).IsDefined(GetType(ParamArrayAttribute), False))
         Dim positional As Integer = vts.Length - If(Names Is Nothing, 0, Names.Length)
-        If (positional > ps.Length) Then Return False
-        Dim bound(ps.Length - 1) As Boolean
+        If (positional > ps.Length AndAlso Not Params) Then Return False
+        Dim bound(last) As Boolean
         For i As Integer = 0 To vts.Length - 1
-            Dim j As Integer = i
+            Dim j As Integer = Math.Min(i, last)
             If (i >= positional) Then
                 Dim name As String = Names(i - positional)
                 j = Array.FindIndex(ps, Function(p) String.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase))
+            ElseIf (Params AndAlso j = last) Then
+                If Not (Accepts(ps(last).ParameterType.GetElementType(), vts(i)) OrElse _
+                        (positional = ps.Length AndAlso Accepts(ps(last).ParameterType, vts(i)))) Then Return False
+                bound(last) = True
+                Continue For
             End If
             If (j < 0 OrElse bound(j) OrElse Not Accepts(ps(j).ParameterType, vts(i))) Then Return False
             bound(j) = True
         Next
-        Return Enumerable.Range(0, ps.Length).All(Function(j) bound(j) OrElse ps(j).IsOptional)
+        Return Enumerable.Range(0, ps.Length).All(Function(j) bound(j) OrElse ps(j).IsOptional OrElse (Params AndAlso j = last))
 
     End Function
 

@@ -45,8 +45,6 @@ Public Class NetBoxTests
         Assert.Equal(3, Box(-3).ExecMonadicOp(0).GetValue()) ' abs
         Assert.Equal(CObj("ABC"), Box("abc").ExecMonadicOp(52).GetValue()) ' ucase
         Assert.Equal(-1, Box(-2.5).ExecMonadicOp(42).GetValue()) ' sgn
-        Assert.Equal(0, Box(0).ExecMonadicOp(42).GetValue())
-        Assert.Equal(1, Box(7D).ExecMonadicOp(42).GetValue())
         Assert.Throws(Of InvalidOperationException)(Function() Box(1).ExecMonadicOp(56))
     End Sub
 

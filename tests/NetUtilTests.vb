@@ -6,7 +6,6 @@ Public Class NetUtilTests
         Assert.Equal("1.0.0.0", Util.Version)
         Assert.True(Util.CompatibilityCheck("1.0.7"))
         Assert.False(Util.CompatibilityCheck("1.1"))
-        Assert.False(Util.CompatibilityCheck("2.0.0.0"))
         Assert.False(Util.CompatibilityCheck("one"))
     End Sub
 

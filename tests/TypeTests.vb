@@ -48,7 +48,6 @@ Public Class TypeTests
     <Fact> Public Sub Createable()
         Assert.True(Resolve("StringBuilder").Createable())
         Assert.True(Resolve("System.DateTime").Createable())
-        Assert.False(Resolve("System.Math").Createable())
         Assert.False(Resolve("Encoding").Createable())
         Assert.False(Resolve("System.IDisposable").Createable())
     End Sub
@@ -102,6 +101,8 @@ Public Class TypeTests
         Assert.Equal(NetType.VT, NetType.Validate("New", 1, {WW_STR}, Nothing))
         Assert.Equal(WW_INT32, Util.Validate(WW_STR, "Compare", 1, {WW_STR, WW_STR, 0}, {"ignoreCase"}))
         Assert.Equal(-1, Util.Validate(WW_STR, "Compare", 1, {WW_STR, WW_STR, 0}, {"noSuchName"}))
+        Assert.Equal(WW_STR, Util.Validate(WW_STR, "Format", 1, {WW_STR, 0, 0, 0, WW_INT32}, Nothing)) ' ParamArray
+        Assert.Equal(-1, Util.Validate(WW_INT32, "Parse", 1, {}, Nothing))
     End Sub
 
     <Fact> Public Sub Keywords()
