@@ -95,7 +95,7 @@ Public Class NetContext
             Case MC_FLAG_TYPES
                 Dim Spaces As IEnumerable(Of String) = New String() {Prefix}
                 If ((Flags And MC_FLAG_CONTEXTUAL) <> 0) Then
-                    Spaces = Spaces.Concat(Me.AllImports()).Concat(Split(Trim([Imports] & "")).Where(Function(s) s <> ""))
+                    Spaces = Spaces.Concat(Me.AllImports()).Concat(([Imports] & "").Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries))
                 End If
                 Names = Types.Where(Function(t) Spaces.Contains(t.Namespace & "", StringComparer.OrdinalIgnoreCase) AndAlso _
                         ((Flags And MC_FLAG_CREATEABLE) = 0 OrElse _Util.IsCreateable(t))) _

@@ -151,7 +151,7 @@ Public Class TypeTests
         Assert.Contains("Encoding H", Types)
         Assert.DoesNotContain("Encoding H", Split(ctx.NetNames(2 Or &H100, "System.Text", ""), vbCrLf))
         Assert.Contains("System.Text.StringBuilder H", Split(ctx.NetNames(2 Or &H1000, "System.Text", ""), vbCrLf))
-        Dim Contextual As String() = Split(ctx.NetNames(2 Or &H800, "", "System.Collections System"), vbCrLf)
+        Dim Contextual As String() = Split(ctx.NetNames(2 Or &H800, "", " System.Collections" & vbTab & "System "), vbCrLf)
         Assert.Contains("ArrayList H", Contextual)
         Assert.Contains("StringBuilder H", Contextual)
         Assert.Contains("IDisposable K", Contextual)
