@@ -72,7 +72,7 @@ Public Class NetBox
 
         ' Get the Box value but use the Raw value.
         If (Me.value_ Is Nothing) Then
-            Return (NetBox Is Nothing)
+            Return (NetBox.GetValueRaw() Is Nothing)
         Else
             Return Me.value_.Equals(NetBox.GetValueRaw())
         End If
@@ -81,13 +81,13 @@ Public Class NetBox
 
     ''' <summary>
     ''' A non-null value supplies the hash, so boxes that are equal under Equals share a hash code.
-    ''' A box holding Nothing falls back to per-instance identity.
+    ''' Boxes holding Nothing all share the hash 0.
     ''' </summary>
     Public Overrides Function GetHashCode() As Integer
 
         ' Get the Box value but use the Raw value.
         If (Me.value_ Is Nothing) Then
-            Return MyBase.GetHashCode()
+            Return 0
         Else
             Return Me.value_.GetHashCode()
         End If

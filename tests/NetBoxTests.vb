@@ -58,6 +58,10 @@ Public Class NetBoxTests
         Assert.True(CBool(o.ExecDyadicOp(21, o.Copy()).GetValue()))
         Assert.True(CBool(Box("abc").ExecDyadicOp(23, Box("a*")).GetValue())) ' Like
         Assert.Throws(Of InvalidOperationException)(Function() five.ExecDyadicOp(24, five))
+        Dim empty As INetBox = Util.CreateBox()
+        Assert.True(empty.Equals(Util.CreateBox()))
+        Assert.Equal(empty.GetHashCode(), Util.CreateBox().GetHashCode())
+        Assert.False(empty.Equals(five))
     End Sub
 
     <Fact> Public Sub BooleanOperators()
