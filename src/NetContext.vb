@@ -153,7 +153,6 @@ Public Class NetContext
     End Function
 
     Private Shared Function MemberCode(ByVal m As MemberInfo) As String
-        Dim Default_ As DefaultMemberAttribute = CType(Attribute.GetCustomAttribute(m.DeclaringType, GetType(DefaultMemberAttribute)), DefaultMemberAttribute)
         Select Case m.MemberType
             Case MemberTypes.Method
                 Return MC_METHOD
@@ -162,6 +161,7 @@ Public Class NetContext
             Case MemberTypes.Field
                 If (CType(m, FieldInfo).IsLiteral) Then Return MC_CONSTANT
         End Select
+        Dim Default_ As DefaultMemberAttribute = CType(Attribute.GetCustomAttribute(m.DeclaringType, GetType(DefaultMemberAttribute)), DefaultMemberAttribute)
         If (Default_ Is Nothing = False AndAlso String.Equals(Default_.MemberName, m.Name, StringComparison.OrdinalIgnoreCase)) Then
             Return MC_DEFAULTPROPERTY
         End If
