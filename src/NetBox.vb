@@ -202,122 +202,122 @@ Public Class NetBox
 
         Select Case Opnum
 
-            Case 0 ' abs
+            Case WW_OPNUM_ABS
                 rbox = System.Math.Abs(Me.value_)
-            Case 1 ' asc
+            Case WW_OPNUM_ASC
                 rbox = Asc(Me.value_)
-            Case 2 ' ascw
+            Case WW_OPNUM_ASCW
                 rbox = AscW(Me.value_)
-            Case 3 ' atan
+            Case WW_OPNUM_ATN
                 rbox = System.Math.Atan(CDbl(Me.value_))
-            Case 4 ' cbool
+            Case WW_OPNUM_CBOOL
                 rbox = CBool(Me.value_)
-            Case 5 ' cbyte
+            Case WW_OPNUM_CBYTE
                 rbox = CByte(Me.value_)
-            Case 6 ' cchr
+            Case WW_OPNUM_CHR
                 ' The value passes through CInt first, so 65.6 rounds to 66 before the conversion.
                 rbox = Chr(CInt(Me.value_))
-            Case 7 ' cchrw
+            Case WW_OPNUM_CHRW
                 rbox = ChrW(CInt(Me.value_))
-            Case 8 ' cos
+            Case WW_OPNUM_COS
                 rbox = System.Math.Cos(CDbl(Me.value_))
-            Case 9 ' csbyte
+            Case WW_OPNUM_CSBYTE
                 rbox = CSByte(Me.value_)
-            Case 10 ' cshort
+            Case WW_OPNUM_CSHORT
                 rbox = CShort(Me.value_)
-            Case 11 ' cushort
+            Case WW_OPNUM_CUSHORT
                 rbox = CUShort(Me.value_)
-            Case 12 ' cint
+            Case WW_OPNUM_CINT
                 rbox = CInt(Me.value_)
-            Case 13 ' cuint
+            Case WW_OPNUM_CUINT
                 rbox = CUInt(Me.value_)
-            Case 14 ' clng
+            Case WW_OPNUM_CLNG
                 rbox = CLng(Me.value_)
-            Case 15 ' culng
+            Case WW_OPNUM_CULNG
                 rbox = CULng(Me.value_)
-            Case 16 ' csng
+            Case WW_OPNUM_CSNG
                 rbox = CSng(Me.value_)
-            Case 17 ' cdbl
+            Case WW_OPNUM_CDBL
                 rbox = CDbl(Me.value_)
-            Case 18 ' cdate
+            Case WW_OPNUM_CDATE
                 rbox = CDate(Me.value_)
-            Case 19 ' cdec
+            Case WW_OPNUM_CDEC
                 rbox = CDec(Me.value_)
-            Case 20 ' cchar
+            Case WW_OPNUM_CCHAR
                 rbox = CChar(Me.value_)
-            Case 21 ' cstr
+            Case WW_OPNUM_CSTR
                 rbox = CStr(Me.value_)
-            Case 22 ' exp
+            Case WW_OPNUM_EXP
                 rbox = Math.Exp(CDbl(Me.value_))
-            Case 23 ' fix
+            Case WW_OPNUM_FIX
                 ' Fix truncates toward zero but Int floors, so -2.5 gives -2 here and -3 under
-                ' opnum 25.
+                ' WW_OPNUM_INT.
                 rbox = Fix(Me.value_)
-            Case 24 ' hex
+            Case WW_OPNUM_HEX
                 rbox = Hex(Me.value_)
-            Case 25 ' int
+            Case WW_OPNUM_INT
                 rbox = Int(Me.value_)
-            Case 26 ' isarray
+            Case WW_OPNUM_ISARRAY
                 rbox = Information.IsArray(Me.value_)
-            Case 27 ' isdate
+            Case WW_OPNUM_ISDATE
                 rbox = IsDate(Me.value_)
-            Case 28 ' isdbnull
+            Case WW_OPNUM_ISDBNULL
                 rbox = IsDBNull(Me.value_)
-            Case 29 ' iserror
+            Case WW_OPNUM_ISERROR
                 rbox = Information.IsError(Me.value_)
-            Case 30 ' isnothing
+            Case WW_OPNUM_ISNOTHING
                 rbox = Information.IsNothing(Me.value_)
-            Case 31 ' isnumeric
+            Case WW_OPNUM_ISNUMERIC
                 rbox = IsNumeric(Me.value_)
-            Case 32 ' isreference
+            Case WW_OPNUM_ISREFERENCE
                 rbox = Information.IsReference(Me.value_)
-            Case 33 ' lcase
+            Case WW_OPNUM_LCASE
                 rbox = LCase(Me.value_)
-            Case 34 ' len
+            Case WW_OPNUM_LEN
                 rbox = Len(Me.value_)
-            Case 35 ' log
+            Case WW_OPNUM_LOG
                 rbox = Math.Log(CDbl(Me.value_))
-            Case 36 ' ltrim
+            Case WW_OPNUM_LTRIM
                 rbox = LTrim(CStr(Me.value_))
-            Case 37 ' neg
+            Case WW_OPNUM_NEG
                 rbox = -Me.value_
-            Case 38 ' not
+            Case WW_OPNUM_NOT
                 rbox = Not Me.value_
-            Case 39 ' oct
+            Case WW_OPNUM_OCT
                 rbox = Oct(Me.value_)
-            Case 40 ' pos
+            Case WW_OPNUM_POS
                 rbox = +Me.value_
-            Case 41 ' rtrim
+            Case WW_OPNUM_RTRIM
                 rbox = RTrim(CStr(Me.value_))
-            Case 42 ' sgn
+            Case WW_OPNUM_SGN
                 rbox = _Util.Sgn(Me.value_)
-            Case 43 ' sin
+            Case WW_OPNUM_SIN
                 rbox = System.Math.Sin(CDbl(Me.value_))
-            Case 44 ' space
+            Case WW_OPNUM_SPACE
                 rbox = Space(CInt(Me.value_))
-            Case 45 ' sqr
+            Case WW_OPNUM_SQR
                 rbox = System.Math.Sqrt(CDbl(Me.value_))
-            Case 46 ' str
+            Case WW_OPNUM_STR
                 rbox = Str(Me.value_)
-            Case 47 ' strreverse
+            Case WW_OPNUM_STRREVERSE
                 rbox = StrReverse(CStr(Me.value_))
-            Case 48 ' systemtypename
+            Case WW_OPNUM_SYSTEMTYPENAME
                 ' The value is read as a Visual Basic type name, so "Integer" gives
-                ' "System.Int32". Opnum 55 maps the other way.
+                ' "System.Int32". WW_OPNUM_VBTYPENAME maps the other way.
                 rbox = SystemTypeName(CStr(Me.value_))
-            Case 49 ' tan
+            Case WW_OPNUM_TAN
                 rbox = Math.Tan(CDbl(Me.value_))
-            Case 50 ' trim
+            Case WW_OPNUM_TRIM
                 rbox = Trim(CStr(Me.value_))
-            Case 51 ' typename
+            Case WW_OPNUM_TYPENAME
                 rbox = TypeName(Me.value_)
-            Case 52 ' ucase
+            Case WW_OPNUM_UCASE
                 rbox = UCase(Me.value_)
-            Case 53 ' val
+            Case WW_OPNUM_VAL
                 rbox = Val(Me.value_)
-            Case 54 ' vartype
+            Case WW_OPNUM_VARTYPE
                 rbox = VarType(Me.value_)
-            Case 55 ' vbtypename
+            Case WW_OPNUM_VBTYPENAME
                 rbox = VbTypeName(CStr(Me.value_))
             Case Else
                 Throw New System.InvalidOperationException("Unknown monadic opnum.")
@@ -342,58 +342,58 @@ Public Class NetBox
 
         Select Case Opnum
 
-            Case 0 ' pow
+            Case WW_OPNUM_POW
                 R = Me.value_ ^ Value
-            Case 1 ' mul
+            Case WW_OPNUM_MUL
                 R = Me.value_ * Value
-            Case 2 ' div
+            Case WW_OPNUM_DIV
                 R = Me.value_ / Value
-            Case 3 ' intdiv
+            Case WW_OPNUM_IDV
                 R = Me.value_ \ Value
-            Case 4 ' mod
+            Case WW_OPNUM_MOD
                 R = Me.value_ Mod Value
-            Case 5 ' add
+            Case WW_OPNUM_ADD
                 R = Me.value_ + Value
-            Case 6 ' sub
+            Case WW_OPNUM_SUB
                 R = Me.value_ - Value
-            Case 7 ' lsh
+            Case WW_OPNUM_SHL
                 R = Me.value_ << Value
-            Case 8 ' rsh
+            Case WW_OPNUM_SHR
                 R = Me.value_ >> Value
-            Case 9 ' lt
+            Case WW_OPNUM_LT
                 R = Me.value_ < Value
-            Case 10 ' lteq
+            Case WW_OPNUM_LE
                 R = Me.value_ <= Value
-            Case 11 ' gt
+            Case WW_OPNUM_GT
                 R = Me.value_ > Value
-            Case 12 ' gteq
+            Case WW_OPNUM_GE
                 R = Me.value_ >= Value
-            Case 13 ' eq
+            Case WW_OPNUM_EQ
                 R = Me.value_ = Value
-            Case 14 ' ineq
+            Case WW_OPNUM_NE
                 R = Me.value_ <> Value
-            Case 15 ' and
+            Case WW_OPNUM_AND
                 R = Me.value_ And Value
-            Case 16 ' andalso
+            Case WW_OPNUM_ANDALSO
                 ' The right side is converted only when the left is True. A Value that cannot
                 ' become Boolean therefore fails only in that case.
                 R = CBool(Me.value_) AndAlso CBool(Value)
-            Case 17 ' or
+            Case WW_OPNUM_OR
                 R = Me.value_ Or Value
-            Case 18 ' orelse
+            Case WW_OPNUM_ORELSE
                 R = CBool(Me.value_) OrElse CBool(Value)
-            Case 19 ' xor
+            Case WW_OPNUM_XOR
                 R = Me.value_ Xor Value
-            Case 20 ' concat
+            Case WW_OPNUM_CAT
                 ' Both sides become strings, and Nothing becomes an empty string.
                 R = Me.value_ & Value
-            Case 21 ' eqop
+            Case WW_OPNUM_IS
                 ' Is compares object identity, not value. Two separately boxed 5s give False here
-                ' but True under opnum 13. Only the same instance, or both Nothing, gives True.
+                ' but True under WW_OPNUM_EQ. Only the same instance, or both Nothing, gives True.
                 R = (Me.value_ Is Value)
-            Case 22 ' neqop
+            Case WW_OPNUM_ISNOT
                 R = (Not Me.value_ Is Value)
-            Case 23 ' like
+            Case WW_OPNUM_LIKE
                 R = Me.value_ Like Value
 
             Case Else
@@ -418,27 +418,27 @@ Public Class NetBox
 
         Select Case Opnum
 
-            Case 9 ' lt
+            Case WW_OPNUM_LT
                 b = (Me.value_ < Value)
-            Case 10 ' lteq
+            Case WW_OPNUM_LE
                 b = (Me.value_ <= Value)
-            Case 11 ' gt
+            Case WW_OPNUM_GT
                 b = (Me.value_ > Value)
-            Case 12 ' gteq
+            Case WW_OPNUM_GE
                 b = (Me.value_ >= Value)
-            Case 13 ' eq
+            Case WW_OPNUM_EQ
                 b = (Me.value_ = Value)
-            Case 14 ' ineq
+            Case WW_OPNUM_NE
                 b = (Me.value_ <> Value)
-            Case 16 ' andalso
+            Case WW_OPNUM_ANDALSO
                 b = CBool(CBool(Me.value_) AndAlso CBool(Value))
-            Case 18 ' orelse
+            Case WW_OPNUM_ORELSE
                 b = CBool(CBool(Me.value_) OrElse CBool(Value))
-            Case 21 ' eqop
+            Case WW_OPNUM_IS
                 b = (Me.value_ Is Value)
-            Case 22 ' neqop
+            Case WW_OPNUM_ISNOT
                 b = Not (Me.value_ Is Value)
-            Case 23 ' like
+            Case WW_OPNUM_LIKE
                 b = CBool(Me.value_ Like Value)
 
             Case Else
@@ -462,23 +462,23 @@ Public Class NetBox
 
         Select Case Opnum
 
-            Case 0 ' add
+            Case WW_OPNUM_ASSIGN_ADD
                 Me.value_ += Value
-            Case 1 ' sub
+            Case WW_OPNUM_ASSIGN_SUB
                 Me.value_ -= Value
-            Case 2 ' mul
+            Case WW_OPNUM_ASSIGN_MUL
                 Me.value_ *= Value
-            Case 3 ' div
+            Case WW_OPNUM_ASSIGN_DIV
                 Me.value_ /= Value
-            Case 4 ' intdiv
+            Case WW_OPNUM_ASSIGN_IDV
                 Me.value_ \= Value
-            Case 5 ' pow
+            Case WW_OPNUM_ASSIGN_POW
                 Me.value_ ^= Value
-            Case 6 ' lsh
+            Case WW_OPNUM_ASSIGN_SHL
                 Me.value_ <<= Value
-            Case 7 ' rsh
+            Case WW_OPNUM_ASSIGN_SHR
                 Me.value_ >>= Value
-            Case 8 ' concat
+            Case WW_OPNUM_ASSIGN_CAT
                 Me.value_ &= Value
 
             Case Else
