@@ -89,7 +89,7 @@ Friend Module _Constant
     Friend Const WW_OPNUM_IS As Integer = &H15
     Friend Const WW_OPNUM_ISNOT As Integer = &H16
     Friend Const WW_OPNUM_LIKE As Integer = &H17
-    Friend Const WW_OPNUM_DYADIC_COUNT1 As Integer = &H18
+    Friend Const WW_OPNUM_DYADIC_COUNT As Integer = &H18
 
     ''' <summary>
     ''' The assignment codes are in a different order from the dyadic ones (ASSIGN_ADD is 0, ADD is
@@ -221,7 +221,7 @@ Friend Module _Constant
 
 End Module
 
-#Region "XXX_DelegateTarget structure"
+#Region "_DelegateTarget structure"
 
 ''' <summary>
 ''' Pairs a delegate type with a native callback address. Two records are equal when both the Invoke
@@ -288,7 +288,7 @@ Friend Structure _DelegateTarget
 End Structure
 #End Region
 
-#Region "XXX_EventTarget structure"
+#Region "_EventTarget structure"
 
 ''' <summary>
 ''' Same contract as _DelegateTarget, keyed by the event and the callback address.
