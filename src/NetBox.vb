@@ -431,9 +431,9 @@ Public Class NetBox
             Case WW_OPNUM_NE
                 b = (Me.value_ <> Value)
             Case WW_OPNUM_ANDALSO
-                b = CBool(CBool(Me.value_) AndAlso CBool(Value))
+                b = CBool(Me.value_) AndAlso CBool(Value)
             Case WW_OPNUM_ORELSE
-                b = CBool(CBool(Me.value_) OrElse CBool(Value))
+                b = CBool(Me.value_) OrElse CBool(Value)
             Case WW_OPNUM_IS
                 b = (Me.value_ Is Value)
             Case WW_OPNUM_ISNOT
