@@ -51,9 +51,9 @@ Public Class NetType
 #Region " Members "
 
     ''' <summary>
-    ''' InvokeKind takes COM's bits: 1 a method, 2 a property get or field read, 4 and 8 a property
-    ''' let or set or a field write, whose value is the last argument. Names name the last
-    ''' arguments, as in Basic; the late binder wants the named ones first.
+    ''' InvokeKind takes COM's bits, as CallType numbers them: 1 a method, 2 a property get or field
+    ''' read, 4 and 8 a property let or set or a field write, whose value is the last argument. Names
+    ''' name the last arguments, as in Basic; the late binder wants the named ones first.
     ''' </summary>
     Public Function InvokeMember(ByVal Box As INetBox, ByVal MemberName As String, _
         ByVal InvokeKind As Short, ByRef Args() As INetBox, ByVal Names() As String, _
@@ -73,7 +73,7 @@ Public Class NetType
 
             If (String.Equals(MemberName, "New", StringComparison.OrdinalIgnoreCase)) Then
                 R = Activator.CreateInstance(Me.Type, Values)
-            ElseIf ((InvokeKind And 12) <> 0) Then
+            ElseIf ((InvokeKind And (CallType.Let Or CallType.Set)) <> 0) Then
                 NewLateBinding.LateSet(Target, Static_, MemberName, Values, Names, Nothing)
             Else
                 R = NewLateBinding.LateGet(Target, Static_, MemberName, Values, Names, Nothing, CopyBack)
@@ -100,7 +100,7 @@ Public Class NetType
                              ByVal vts() As Integer, ByVal Names() As String) As Integer Implements INetType.Validate
 
         If (vts Is Nothing) Then vts = New Integer() {}
-        Dim setting As Boolean = ((InvokeKind And 12) <> 0)
+        Dim setting As Boolean = ((InvokeKind And (CallType.Let Or CallType.Set)) <> 0)
         Dim Candidates As IEnumerable(Of MemberInfo)
         If (String.Equals(MemberName, "New", StringComparison.OrdinalIgnoreCase)) Then
             Candidates = Me.Type.GetConstructors()
@@ -113,20 +113,20 @@ Public Class NetType
             Dim Result As System.Type = GetType(System.Void)
             Select Case m.MemberType
                 Case MemberTypes.Constructor, MemberTypes.Method
-                    If ((InvokeKind And 1) <> 0) Then Method = CType(m, MethodBase)
+                    If ((InvokeKind And CallType.Method) <> 0) Then Method = CType(m, MethodBase)
                     Result = If(TypeOf m Is MethodInfo, CType(m, MethodInfo).ReturnType, Me.Type)
                 Case MemberTypes.Property
                     Dim p As PropertyInfo = CType(m, PropertyInfo)
                     If (setting) Then
                         Method = p.GetSetMethod()
-                    ElseIf ((InvokeKind And 2) <> 0) Then
+                    ElseIf ((InvokeKind And CallType.Get) <> 0) Then
                         Method = p.GetGetMethod()
                         Result = p.PropertyType
                     End If
                 Case MemberTypes.Field
                     Dim f As FieldInfo = CType(m, FieldInfo)
                     If (setting AndAlso vts.Length = 1 AndAlso Accepts(f.FieldType, vts(0))) Then Return 0
-                    If ((InvokeKind And 2) <> 0 AndAlso vts.Length = 0) Then Return _Util.TypeToVT(f.FieldType)
+                    If ((InvokeKind And CallType.Get) <> 0 AndAlso vts.Length = 0) Then Return _Util.TypeToVT(f.FieldType)
             End Select
             If (Method Is Nothing = False AndAlso Fits(Method.GetParameters(), vts, Names)) Then
                 Return _Util.TypeToVT(Result)
